@@ -44,7 +44,7 @@ Public Class CodiceFiscale
     End Function
 
     Friend Function RestituisciCodicebyComune_(ByVal Comune As String, ByRef Provincia As String) As String
-        Return RestituisciCodicebyComune_(Comune, Provincia)
+        Return CodFisc_module.RestituisciCodicebyComune_(Comune, Provincia)
     End Function
 
     Public Function CalcolaCodiceFiscale(ByVal Dati As DatiPersona) As String
