@@ -151,7 +151,7 @@ Public Class CodiceFiscale
 
         ' A second call finds the form already Nothing; the error is skipped and ChiusuraLayout is
         ' still raised.
-        MyCodFisc_form.Hide()
+        MyCodFisc_form.Dispose()
         MyCodFisc_form = Nothing
         RaiseEvent ChiusuraLayout()
     End Sub
@@ -179,13 +179,13 @@ Public Class CodiceFiscale
 
         On Error Resume Next
 
+        MyCodFisc_form.Dispose()
         MyCodFisc_form = Nothing
 
         MyCodFisc_form = New CodFisc_form()
         MyCodFisc_form.[Class] = Me
-        ' Form.Opacity is clamped to 0.0 to 1.0, so any value of 1 or more shows the form fully
-        ' opaque.
-        MyCodFisc_form.Opacity = TransparencyMax
+        ' TransparencyMax is a percentage; Form.Opacity runs from 0.0 to 1.0.
+        MyCodFisc_form.Opacity = TransparencyMax / 100
         MyCodFisc_form.Label_Dalvotec.Text = AlternateCompany
         MyCodFisc_form.Label_Dalvotec.Visible = ShowCompany
         MyCodFisc_form.ShowTaskBar(ShowInTaskBar)

@@ -58,9 +58,9 @@ Public Class CodiceFiscaleTests
         Assert.Equal(0, Chiusure)
         Calcolo.Event_SendLayoutClosing("CodiceFiscale")
         Assert.Equal(1, Chiusure)
-        Calcolo.ChiudiLayout()
-        Assert.Equal(2, Chiusure)
         Form.Close()
+        Assert.Equal(2, Chiusure)
+        Calcolo.ChiudiLayout()
         Assert.Equal(3, Chiusure)
     End Sub
 
