@@ -1,6 +1,7 @@
 Module CodFisc_module
 
     Friend ElencoComuni As CodiceFiscale.DettagliComune()
+    Private Const Mesi As String = "ABCDEHLMPRST"
 
     '----------  comuni  ----------
     Friend Sub Carica_CodiciFiscaliComuni()
@@ -40,7 +41,7 @@ Module CodFisc_module
     Friend Function CalcolaCodiceFiscale_(ByVal Cognome As String, ByVal Nome As String, ByVal DataNascita As Date, ByVal Sesso As String, ByVal CodiceComune As String) As String
         Dim Giorno As Integer = Day(DataNascita) + If(Sesso = "F", 40, 0)
         Dim Codice As String = Lettere_(Cognome, False) & Lettere_(Nome, True) & Format(DataNascita, "yy") & _
-                               Mid("ABCDEHLMPRST", Month(DataNascita), 1) & Format(Giorno, "00") & CodiceComune
+                               Mid(Mesi, Month(DataNascita), 1) & Format(Giorno, "00") & CodiceComune
 
         Return Codice & CarattereControllo_(Codice)
     End Function
@@ -81,7 +82,7 @@ Module CodFisc_module
 
         If Anno > Year(Today) Then Anno -= 100
         Sesso = If(Giorno > 40, "F", "M")
-        DataNascita = DateSerial(Anno, InStr("ABCDEHLMPRST", Mid(CodiceFiscale, 9, 1)), Giorno Mod 40)
+        DataNascita = DateSerial(Anno, InStr(Mesi, Mid(CodiceFiscale, 9, 1)), Giorno Mod 40)
         CodiceBelfiore = Mid(CodiceFiscale, 12, 4)
 
         With CercaComune_(Function(Dettagli) Dettagli.Codice = Mid(CodiceFiscale, 12, 4))
